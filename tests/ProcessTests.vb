@@ -19,7 +19,7 @@ Morning=Lights
 Away=Security
 [Users]
 admin=secret|2
-user=pw|8
+user=pw|12
 guest=pw|1
 other=pw|4")
         hs = New Scheduler.hsapplication(folder)
@@ -181,7 +181,7 @@ other=pw|4")
 
     <Fact>
     Sub GetUsers_AnswersEachUsersLevel()
-        Assert.Equal("admin:2;user:8;guest:1;other:4;", Ask("GetUsers"))
+        Assert.Equal("admin:2;user:12;guest:1;other:4;", Ask("GetUsers"))
     End Sub
 
     <Fact>

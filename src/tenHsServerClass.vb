@@ -227,8 +227,13 @@ Public Class tenHsServerClass
                 If Not IsPlainFileName(reqName) Then
                     ans = "Invalid INI file name: " & reqName
                 Else
-                    hs.SaveINISetting(reqSection, reqDeviceCode, reqDeviceAction, reqName)
-                    ans = " "
+                    If Security <> "FullAccess" AndAlso String.Equals(reqName.TrimEnd(" "c, "."c), IniFileName, StringComparison.OrdinalIgnoreCase) Then
+                        ans = CheckAccessLevel("Admin", reqUserid, reqPassword)
+                    End If
+                    If ans = "" Then
+                        hs.SaveINISetting(reqSection, reqDeviceCode, reqDeviceAction, reqName)
+                        ans = " "
+                    End If
                 End If
             Case "UPTIME"
                 ans = hs.SystemUpTime

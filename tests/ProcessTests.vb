@@ -131,6 +131,16 @@ other=pw|4")
         Assert.Equal("Value", Ask("GetIni", "Key", s:="Test", n:="my.ini"))
     End Sub
 
+    <Fact>
+    Sub SetIni_LetsOnlyAnAdminWriteTheServersOwnIniFile()
+        hs.SaveINISetting("Security", "Mode", "Guest", "tenHsServer.ini")
+        Assert.Equal("Security Error.  Mode=Admin  Userid=guest  whose security level is=Guest",
+                     server.Process("SetIni", "Mode", "FullAccess", "", "Security", "tenHsServer.ini", "guest", "pw", ""))
+        Assert.Equal("Guest", hs.GetINISetting("Security", "Mode", "", "tenHsServer.ini"))
+        Assert.Equal(" ", server.Process("SetIni", "Mode", "Normal", "", "Security", "tenHsServer.ini", "admin", "secret", ""))
+        Assert.Equal("Normal", hs.GetINISetting("Security", "Mode", "", "tenHsServer.ini"))
+    End Sub
+
     <Theory>
     <InlineData("SetIni", "../my.ini")>
     <InlineData("GetIni", "..")>

@@ -307,21 +307,21 @@ Public Class tenHsServerClass
                     Case 1, 2, 8
                         Return ""
                     Case Else
-                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & s(UserLevel)
+                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & UserLevelName(UserLevel)
                 End Select
             Case "NORMAL"
                 Select Case UserLevel
                     Case 2, 8
                         Return ""
                     Case Else
-                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & s(UserLevel)
+                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & UserLevelName(UserLevel)
                 End Select
             Case "ADMIN"
                 Select Case UserLevel
                     Case 2
                         Return ""
                     Case Else
-                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & s(UserLevel)
+                        Return "Security Error.  Mode=" & NeededLevel & "  Userid=" & Userid & "  whose security level is=" & UserLevelName(UserLevel)
                 End Select
         End Select
 
@@ -333,7 +333,7 @@ Public Class tenHsServerClass
         If name.Trim = "." OrElse name.Trim = ".." Then Return False
         Return name.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) < 0
     End Function
-    Friend Function s(ByVal UserLevel As Integer) As String
+    Friend Function UserLevelName(ByVal UserLevel As Integer) As String
         Select Case UserLevel
             Case 1
                 Return "Guest"

@@ -86,8 +86,7 @@ Public Class tenHsServerClass
                 DCAs = reqDeviceCode.Split(".")
                 ans = ""
                 For Each DCA In DCAs
-                    Dim status As String = HttpUtility.UrlEncode(hs.DeviceString(DCA))
-                    ans &= DCA & ":" & status & ";"
+                    ans &= DCA & ":" & HttpUtility.UrlEncode(hs.DeviceString(DCA)) & ";"
                 Next
             Case "DEVICEVALUE"
                 DCAs = reqDeviceCode.Split(".")
@@ -134,8 +133,7 @@ Public Class tenHsServerClass
                             End If
                         Next
                         If x10Changed Then
-                            Dim strValue As String = c.ControlValue
-                            hs.CAPIHandleStatus(DevRef, strValue, 0)
+                            hs.CAPIHandleStatus(DevRef, c.ControlValue, 0)
                             ans &= hs.DeviceStatus(DCA) & ";"
                         Else
                             ans &= "Device does not support ON command;"
@@ -163,8 +161,7 @@ Public Class tenHsServerClass
                             End If
                         Next
                         If x10Changed Then
-                            Dim strValue As String = c.ControlValue
-                            hs.CAPIHandleStatus(DevRef, strValue, 0)
+                            hs.CAPIHandleStatus(DevRef, c.ControlValue, 0)
                             ans &= hs.DeviceStatus(DCA) & ";"
                         Else
                             ans &= "Device does not support OFF command;"
@@ -220,8 +217,7 @@ Public Class tenHsServerClass
                 If Not IsPlainFileName(reqName) Then
                     ans = "Invalid INI file name: " & reqName
                 Else
-                    Dim readINI As String = hs.GetINISetting(reqSection, reqDeviceCode, "", reqName)
-                    ans = readINI
+                    ans = hs.GetINISetting(reqSection, reqDeviceCode, "", reqName)
                 End If
             Case "SETINI"
                 If Not IsPlainFileName(reqName) Then
@@ -243,8 +239,7 @@ Public Class tenHsServerClass
                 hs.SetDeviceValue(reqDeviceCode, CInt(reqDeviceAction))
                 ans = hs.DeviceValue(reqDeviceCode)
             Case "SETDEVICESTRING"
-                Dim setstring As String = Microsoft.JScript.GlobalObject.unescape(reqDeviceAction)
-                hs.SetDeviceString(reqDeviceCode, setstring, True)
+                hs.SetDeviceString(reqDeviceCode, Microsoft.JScript.GlobalObject.unescape(reqDeviceAction), True)
                 ans = hs.DeviceString(reqDeviceCode)
             Case "CHECK"
                 ans = "tenHsServer OK.  Don't forget you always need the t= parameter."
@@ -253,16 +248,14 @@ Public Class tenHsServerClass
             Case "VALIDATEUSER"
                 ans = hs.WEBValidateUser(reqDeviceCode, reqDeviceAction)
             Case "GETUSERS"
-                Dim t As String = ""
-                Dim users As String = hs.GetUsers()
+                ans = ""
                 Dim a() As String
                 Dim b() As String
-                a = users.Split(",")
+                a = hs.GetUsers().Split(",")
                 For Each us As String In a
                     b = us.Split("|")
-                    t &= b(0) & ":" & b(1) & ";"
+                    ans &= b(0) & ":" & b(1) & ";"
                 Next
-                ans = t
             Case Else
                 ans = "f=   unknown function: " & reqFunction
         End Select
@@ -285,14 +278,12 @@ Public Class tenHsServerClass
             End If
         End If
 
-        Dim x As String
         Dim UsersArray() As String
         Dim OneUserArray() As String
         Dim Line As String
         Dim UserLevel As Integer = 0
 
-        x = hs.GetUsers()
-        UsersArray = x.Split(",")
+        UsersArray = hs.GetUsers().Split(",")
         For Each Line In UsersArray
             OneUserArray = Line.Split("|")
             If OneUserArray(0).ToUpper.Trim = Userid.ToUpper Then

@@ -249,12 +249,12 @@ Public Class tenHsServerClass
                 ans = hs.WEBValidateUser(reqDeviceCode, reqDeviceAction)
             Case "GETUSERS"
                 ans = ""
-                Dim a() As String
-                Dim b() As String
-                a = hs.GetUsers().Split(",")
-                For Each us As String In a
-                    b = us.Split("|")
-                    ans &= b(0) & ":" & b(1) & ";"
+                Dim UsersArray() As String
+                Dim OneUserArray() As String
+                UsersArray = hs.GetUsers().Split(",")
+                For Each us As String In UsersArray
+                    OneUserArray = us.Split("|")
+                    ans &= OneUserArray(0) & ":" & OneUserArray(1) & ";"
                 Next
             Case Else
                 ans = "f=   unknown function: " & reqFunction
